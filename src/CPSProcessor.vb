@@ -156,7 +156,7 @@ Class CPSProcessor
         ' ============
         Select Case m_nPrintingMode
             Case PRNMode.prn_auto
-                If Not IsPSPrinter(m_sPrinterName) Then
+                If IsPSPrinter(m_sPrinterName) = 0 Then
 
                     ' 04 лип 2011 - якщо принтер векторний, то явно дивні режими роздрукування - POSTPRESS MODE, ColorSeparations або Ink Density > 0.
                     ' Таму в таких випадках рекомендується друкувати лише векторно - для великого продуктивность, або тільки за допомогою GS - для коректної
