@@ -188,7 +188,7 @@ Class CPSProcessor
                             End If
                         Else
                             SpannedMsgToLog(" ProcessPSFile(): try call PrintGSFile()")
-                            PrintPSFile = PrintFileGS()
+                            PrintPSFile = PrintFileGS(i)
                             If PrintPSFile Then
                                 SpannedMsgToLog(" PrintGSFile() succeed")
                             Else
@@ -236,7 +236,8 @@ Class CPSProcessor
 
     End Function
     '
-    Private Function PrintFileGS() As Boolean
+    ' With nOnlyRange given, only that range is printed.
+    Private Function PrintFileGS(Optional ByVal nOnlyRange As Integer = -1) As Boolean
         Dim i, nRngsCount As Integer
         Dim nStartPage, nEndPage As Int32
 
@@ -246,6 +247,7 @@ Class CPSProcessor
         nEndPage = 99999
         If nRngsCount > 0 Then
             For i = 0 To nRngsCount - 1
+                If nOnlyRange >= 0 And i <> nOnlyRange Then Continue For
                 ' A negative first page is raised to 0. The last page is passed as stored, so an
                 ' "all" range gives 0 and -1.
                 nStartPage = Maximum(0, m_PagesRange.GeItem(i).nFirst)

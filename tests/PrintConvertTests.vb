@@ -52,6 +52,8 @@ Public Class PrintConvertTests
         Assert.Equal(File.ReadAllBytes(doc), File.ReadAllBytes(T.Jobs("ps")(0)))
         Assert.Equal(0, T.Run("print", "auto", doc, "ps", "1", "all", "0", T.Log))
         Assert.Equal(2, PSHelperRun.PdfPages(T.Jobs("ps")(1)))
+        Assert.Equal(0, T.Run("print", "auto", doc, "ps", "1", "1,2", "1", T.Log))
+        Assert.Equal(4, T.Jobs("ps").Length)
     End Sub
 
     <Fact>
