@@ -9,7 +9,7 @@ Class CRangesCollection
     End Function
     '
     Public Function GeItem(ByVal i As Integer) As CRange
-        If i < 0 Or i > GetItemsQuantity() Then
+        If i < 0 Or i >= GetItemsQuantity() Then
             Throw (New ApplicationException)
         End If
         Return m_RangesList(i)
