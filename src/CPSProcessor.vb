@@ -178,7 +178,7 @@ Class CPSProcessor
                 If nRngsCount > 0 Then
                     For i = 0 To nRngsCount - 1
                         ' "all" is stored by CRangesCollection.Add as first 0, last -1.
-                        If m_PagesRange.GeItem(i).nFirst = 0 And m_PagesRange.GeItem(i).nLast = -1 Then
+                        If m_PagesRange.GetItem(i).nFirst = 0 And m_PagesRange.GetItem(i).nLast = -1 Then
                             SpannedMsgToLog(" ProcessPSFile(): try call PS2Printer(" & m_sPrinterName & ", " & m_sDocumentFile & ", " & m_nCopiesToPrint & ")")
                             PrintPSFile = PS2Printer(m_sPrinterName, m_sDocumentFile, m_nCopiesToPrint)
                             If PrintPSFile Then
@@ -250,8 +250,8 @@ Class CPSProcessor
                 If nOnlyRange >= 0 And i <> nOnlyRange Then Continue For
                 ' A negative first page is raised to 0. The last page is passed as stored, so an
                 ' "all" range gives 0 and -1.
-                nStartPage = Maximum(0, m_PagesRange.GeItem(i).nFirst)
-                nEndPage = m_PagesRange.GeItem(i).nLast
+                nStartPage = Maximum(0, m_PagesRange.GetItem(i).nFirst)
+                nEndPage = m_PagesRange.GetItem(i).nLast
                 SpannedMsgToLog(" PrintGSFile(): attempt to call GSPrintFile(" & m_sPrinterName & ", " & m_sDocumentFile & ", " & nStartPage & ", " & nEndPage & ", " & m_nCopiesToPrint & ", " & m_bColor & ")")
                 If GSPrintFile(m_sPrinterName, m_sDocumentFile, _
                                nStartPage, nEndPage, _

@@ -8,7 +8,7 @@ Class CRangesCollection
         Return m_RangesList.Count
     End Function
     '
-    Public Function GeItem(ByVal i As Integer) As CRange
+    Public Function GetItem(ByVal i As Integer) As CRange
         If i < 0 Or i >= GetItemsQuantity() Then
             Throw (New ApplicationException)
         End If

@@ -24,9 +24,9 @@ Public Class CommandLineTests
         Dim ranges As New PSHelper.CRangesCollection
         ranges.Add("1-3;5,all")
         Assert.Equal(3, ranges.GetItemsQuantity())
-        Assert.Equal({1, 3, 5, 5, 0, -1}, {ranges.GeItem(0).nFirst, ranges.GeItem(0).nLast,
-                                            ranges.GeItem(1).nFirst, ranges.GeItem(1).nLast,
-                                            ranges.GeItem(2).nFirst, ranges.GeItem(2).nLast})
+        Assert.Equal({1, 3, 5, 5, 0, -1}, {ranges.GetItem(0).nFirst, ranges.GetItem(0).nLast,
+                                            ranges.GetItem(1).nFirst, ranges.GetItem(1).nLast,
+                                            ranges.GetItem(2).nFirst, ranges.GetItem(2).nLast})
         Assert.Throws(Of FormatException)(Sub() ranges.Add("2,x"))
     End Sub
 End Class
