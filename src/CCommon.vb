@@ -16,7 +16,7 @@ Class CCommon
     ''' Declared without a type, so it is an Object. While it is True, GetCOMServerObject always
     ''' creates a new instance and never attaches to a running one.
     ''' </summary>
-    Public m_bOlwaysCreateNewCOMServerInstance = True
+    Public m_bAlwaysCreateNewCOMServerInstance = True
     Public Const msoFalse As Int32 = 0
     Public Const msoTrue As Int32 = -1
     Public Const msoFeatureInstallNone As Int32 = 0
@@ -218,7 +218,7 @@ Class CCommon
         ' 20 cen 2011
         ' ============
         '30 sep 2011
-        If m_bOlwaysCreateNewCOMServerInstance Then
+        If m_bAlwaysCreateNewCOMServerInstance Then
             m_SrvObject = CreateObject(sCOMServerName)
             m_iCOMServerCreationStatus = iCOMServerCreationStatus.nCreateObject
             SpannedMsgToLog("GetComServerObject(): Instance is created: '" & sCOMServerName & "'.")
