@@ -82,16 +82,16 @@ Class CCommon
         GetFileExt = sSrcPath.Substring(sSrcPath.LastIndexOf("."))
     End Function
     '
-    Public Function CreateUnicueFileName(ByRef sSrcPath As String) As String
+    Public Function CreateUniqueFileName(ByRef sSrcPath As String) As String
         ' Returns the path unchanged if it is free. Otherwise it counts up until a name is free,
         ' e.g. "C:\out\a.pdf" becomes "C:\out\a 1.pdf", then "C:\out\a 2.pdf".
         Dim sExt, sSuffix As String, nSuffix As Integer
         sExt = GetFileExt(sSrcPath)
         sSuffix = sSrcPath.Substring(0, sSrcPath.Length - sExt.Length)
-        CreateUnicueFileName = sSrcPath
+        CreateUniqueFileName = sSrcPath
         nSuffix = 1
-        While (System.IO.File.Exists(CreateUnicueFileName))
-            CreateUnicueFileName = sSuffix & " " & nSuffix & sExt
+        While (System.IO.File.Exists(CreateUniqueFileName))
+            CreateUniqueFileName = sSuffix & " " & nSuffix & sExt
             nSuffix += 1
         End While
     End Function

@@ -214,19 +214,19 @@ Class CPSProcessor
     ''' Returns True only when GSConvertFile returns 0.
     ''' </summary>
     Public Function ConvertPSFile() As Boolean
-        Dim sUnicueFN As String
+        Dim sUniqueFN As String
 
         ConvertPSFile = False
 
-        sUnicueFN = m_sOutputFilePath
+        sUniqueFN = m_sOutputFilePath
         ' Without the overwrite flag, a free name is picked, e.g. "out.pdf" may become "out
         ' 1.pdf".
         If False = m_bOwervriteExistingFile Then
-            sUnicueFN = CreateUnicueFileName(sUnicueFN)
+            sUniqueFN = CreateUniqueFileName(sUniqueFN)
         End If
 
-        SpannedMsgToLog(" ConvertPSFile(): attempt to call GSConvertFile(" & m_sOutputFMT & ", " & m_sDocumentFile & ", " & sUnicueFN & ", " & m_bOwervriteExistingFile & ")")
-        If GSConvertFile(m_sOutputFMT, m_sDocumentFile, sUnicueFN) = 0 Then
+        SpannedMsgToLog(" ConvertPSFile(): attempt to call GSConvertFile(" & m_sOutputFMT & ", " & m_sDocumentFile & ", " & sUniqueFN & ", " & m_bOwervriteExistingFile & ")")
+        If GSConvertFile(m_sOutputFMT, m_sDocumentFile, sUniqueFN) = 0 Then
             ConvertPSFile = True
             SpannedMsgToLog(" ConvertPSFile(): GSConvertFile() succeed")
         Else
