@@ -28,7 +28,7 @@ Class CPSProcessor
     ' ============
     Public m_sOutputFMT As String
     Public m_sOutputFilePath As String
-    Public m_bOwervriteExistingFile As Boolean = False
+    Public m_bOverwriteExistingFile As Boolean = False
 
     Public m_sDocumentFile As String
     '
@@ -102,7 +102,7 @@ Class CPSProcessor
                 m_sDocumentFile = ar.GetValue(2)
                 m_sOutputFMT = ar.GetValue(3).ToLower
                 m_sOutputFilePath = ar.GetValue(4)
-                m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(ar.GetValue(5)))
+                m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(ar.GetValue(5)))
                 '
                 SetLogFilePath(ar.GetValue(6).ToString.ToLower)
 
@@ -221,11 +221,11 @@ Class CPSProcessor
         sUniqueFN = m_sOutputFilePath
         ' Without the overwrite flag, a free name is picked, e.g. "out.pdf" may become "out
         ' 1.pdf".
-        If False = m_bOwervriteExistingFile Then
+        If False = m_bOverwriteExistingFile Then
             sUniqueFN = CreateUniqueFileName(sUniqueFN)
         End If
 
-        SpannedMsgToLog(" ConvertPSFile(): attempt to call GSConvertFile(" & m_sOutputFMT & ", " & m_sDocumentFile & ", " & sUniqueFN & ", " & m_bOwervriteExistingFile & ")")
+        SpannedMsgToLog(" ConvertPSFile(): attempt to call GSConvertFile(" & m_sOutputFMT & ", " & m_sDocumentFile & ", " & sUniqueFN & ", " & m_bOverwriteExistingFile & ")")
         If GSConvertFile(m_sOutputFMT, m_sDocumentFile, sUniqueFN) = 0 Then
             ConvertPSFile = True
             SpannedMsgToLog(" ConvertPSFile(): GSConvertFile() succeed")
